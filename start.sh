@@ -9,7 +9,7 @@ upload=$(sed -n 's/.*key="UploadPath" value="\([^"]*\)".*/\1/p' src/Web.config)
 dotnet build src/generictx.vbproj -nologo -v q
 # the site runs as www-data, which must pass through every folder above src/
 d=$PWD
-runuser -u www-data -- test -r src/Web.config || until [ "$d" = / ]; do chmod o+x "$d"; d=$(dirname "$d"); done
+runuser -u www-data -- test -r "$SITE_ROOT/Web.config" || until [ "$d" = / ]; do chmod o+x "$d"; d=$(dirname "$d"); done
 mkdir -p "$upload" "$RUN_DIR" "$EVENTLOG_DIR"
 chown www-data:www-data "$upload" "$RUN_DIR" "$EVENTLOG_DIR"
 service mariadb start
