@@ -2,15 +2,13 @@
 ' with the site where it is not built on Windows, and hands the work on to
 ' MySqlConnector, which sends the SQL with its ? placeholders as they are.
 ' Only the members that Response.aspx.vb calls are here.
-Imports MySqlConnector
-
 Namespace Global.System.Data.OleDb
 
 	Public Class OleDbConnection
-		Friend ReadOnly Connection As MySqlConnection
+		Friend ReadOnly Connection As MySqlConnector.MySqlConnection
 
 		Public Sub New(ByVal connectionString As String)
-			Connection = New MySqlConnection(connectionString)
+			Connection = New MySqlConnector.MySqlConnection(connectionString)
 		End Sub
 
 		Public Sub Open()
@@ -46,12 +44,12 @@ Namespace Global.System.Data.OleDb
 		End Sub
 
 		Public Function Fill(ByVal dataSet As DataSet) As Integer
-			Using command As New MySqlCommand(selectCommand.CommandText, selectCommand.Connection.Connection)
+			Using command As New MySqlConnector.MySqlCommand(selectCommand.CommandText, selectCommand.Connection.Connection)
 				command.CommandType = selectCommand.CommandType
 				For Each parameter As OleDbParameter In selectCommand.Parameters
-					command.Parameters.Add(New MySqlParameter With {.Value = parameter.Value})
+					command.Parameters.Add(New MySqlConnector.MySqlParameter With {.Value = parameter.Value})
 				Next
-				Return New MySqlDataAdapter(command).Fill(dataSet)
+				Return New MySqlConnector.MySqlDataAdapter(command).Fill(dataSet)
 			End Using
 		End Function
 	End Class

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Text
-Imports System.Xml.Linq
-Imports Xunit
-
 ' The rows are those of tests/data/rows.sql, company TESTCO
 Public Class ResponseTests
 

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net.Http
-Imports System.Xml.Linq
-
 ' The site that test.sh serves, and the folders it writes to.
 Module Site
 	Public ReadOnly Client As New HttpClient With {.BaseAddress = New Uri("http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("PORT"), "8080") & "/")}

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Text
-Imports Xunit
-
 Public Class UploadTests
 	Private ReadOnly xmlCase As Byte() = Encoding.UTF8.GetBytes("<case><id>7</id></case>")
 	Private ReadOnly scan As Byte() = {37, 80, 68, 70, 0, 1, 255}
