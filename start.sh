@@ -15,8 +15,10 @@ chown www-data:www-data "$upload" "$RUN_DIR" "$EVENTLOG_DIR"
 service mariadb start
 mysql < db/schema.sql
 
-# mod_mono's backend outlives Apache unless it is told to end; Apache, stopping, ends its whole process group
-trap 'mod-mono-server4 --terminate --filename "$RUN_DIR/mod_mono_server"; kill $apache 2>/dev/null; wait' EXIT
+# mod_mono's backend outlives Apache, and at times stays busy after it is told to end: end what is left of it.
+# Apache, stopping, ends its whole process group: it runs in a group of its own.
+trap 'mod-mono-server4 --terminate --filename "$RUN_DIR/mod_mono_server"; kill $apache 2>/dev/null; wait
+	pkill -u www-data -f -- "--filename $RUN_DIR/mod_mono_server"' EXIT
 trap 'exit 0' INT TERM
 setsid apache2 -f "$PWD/apache/generictx.conf" -DFOREGROUND &
 apache=$!
