@@ -38,11 +38,15 @@ Public Class response
 		'	3.		Close the database connection and write the response document
 		'
 
+		' Database connection, closed in the Finally whether or not the request succeeds
+		Dim oleconTXLifeData As OleDbConnection = Nothing
+
 		' Error Handler
 		Try
 
 			' LOAD INCOMING XML REQUEST INTO MEMORY
 			Dim xmldoc_request As New XmlDocument
+			xmldoc_request.XmlResolver = Nothing
 			xmldoc_request.Load(Me.Request.Files("File1").InputStream)
 			' END LOAD INCOMING XML REQUEST INTO MEMORY
 
@@ -85,7 +89,7 @@ Public Class response
 			xmldoc_response.DocumentElement.AppendChild(xel_UserAuthRequest)
 
 			' Set up database connection
-			Dim oleconTXLifeData As New OleDbConnection(ConfigurationSettings.AppSettings("Response_DBConnection"))
+			oleconTXLifeData = New OleDbConnection(ConfigurationSettings.AppSettings("Response_DBConnection"))
 			' Open the connection
 			oleconTXLifeData.Open()
 
@@ -216,7 +220,7 @@ Public Class response
 						xel_lifeparticipant_1_Life.AppendChild(xmldoc_response.CreateElement("ReinsurerComments")).InnerText = NullClean(drow.Item("ReinsurerComments"))
 
 						xel_lifeparticipant_1_Life.SelectSingleNode("LifeParticipantRoleCode").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("tc")).Value = "1"
-						xel_lifeparticipant_1_Life.SelectSingleNode("PermTableRating").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("Percent")).Value = drow.Item("CovLife_MortalityFactor")
+						xel_lifeparticipant_1_Life.SelectSingleNode("PermTableRating").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("Percent")).Value = NullClean(drow.Item("CovLife_MortalityFactor"))
 						xel_lifeparticipant_1_Life.SelectSingleNode("LifeCovStatus").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("tc")).Value = NullClean(drow.Item("CovLife_StatusTcCode"))
 
 						xel_lifeparticipant_1_Life.AppendChild(xel_flatextra)
@@ -280,7 +284,7 @@ Public Class response
 						xel_lifeparticipantWP_1.AppendChild(xmldoc_response.CreateElement("ReinsurerComments")).InnerText = NullClean(drow.Item("ReinsurerComments"))
 
 						xel_lifeparticipantWP_1.SelectSingleNode("LifeParticipantRoleCode").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("tc")).Value = "1"
-						xel_lifeparticipantWP_1.SelectSingleNode("PermTableRating").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("Percent")).Value = drow.Item("CovWP_MortalityFactor")
+						xel_lifeparticipantWP_1.SelectSingleNode("PermTableRating").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("Percent")).Value = NullClean(drow.Item("CovWP_MortalityFactor"))
 						xel_lifeparticipantWP_1.SelectSingleNode("LifeCovStatus").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("tc")).Value = NullClean(drow.Item("CovWP_StatusTcCode"))
 
 						xel_lifeparticipantWP_1.AppendChild(xel_flatextra)
@@ -342,7 +346,7 @@ Public Class response
 						xel_lifeparticipantADB_1.AppendChild(xmldoc_response.CreateElement("PermTableRating")).InnerText = ""
 						xel_lifeparticipantADB_1.AppendChild(xmldoc_response.CreateElement("ReinsurerComments")).InnerText = NullClean(drow.Item("ReinsurerComments"))
 						xel_lifeparticipantADB_1.SelectSingleNode("LifeParticipantRoleCode").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("tc")).Value = "1"
-						xel_lifeparticipantADB_1.SelectSingleNode("PermTableRating").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("Percent")).Value = drow.Item("CovADB_MortalityFactor")
+						xel_lifeparticipantADB_1.SelectSingleNode("PermTableRating").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("Percent")).Value = NullClean(drow.Item("CovADB_MortalityFactor"))
 						xel_lifeparticipantADB_1.SelectSingleNode("LifeCovStatus").Attributes.SetNamedItem(xmldoc_response.CreateAttribute("tc")).Value = NullClean(drow.Item("CovADB_StatusTcCode"))
 
 
@@ -460,7 +464,7 @@ Public Class response
 			strException = strException & "----------------" & ControlChars.NewLine
 			strException = strException & "Username:       " & Request.ServerVariables("LOGON_USER").ToString.Trim & ControlChars.NewLine
 			strException = strException & "IP Address:     " & Request.ServerVariables("REMOTE_ADDR").ToString.Trim & ControlChars.NewLine
-			strException = strException & "User Agent:     " & Request.ServerVariables("HTTP_USER_AGENT").ToString.Trim & ControlChars.NewLine
+			strException = strException & "User Agent:     " & (Request.ServerVariables("HTTP_USER_AGENT") & "").Trim & ControlChars.NewLine
 			strException = strException & ControlChars.NewLine
 
 			strException = strException & "EXCEPTION INFORMATION" & ControlChars.NewLine
@@ -482,6 +486,8 @@ Public Class response
 
 			Response.Write(strResult)
 
+		Finally
+			If Not oleconTXLifeData Is Nothing Then oleconTXLifeData.Close()
 		End Try
 
 	End Sub

@@ -43,7 +43,7 @@ Public Class WebForm1
             For i = 0 To Request.Files.Count - 1
 
                 'Grab the original file name excluding the drive and path information
-                fileName = Request.Files(i).FileName
+                fileName = Request.Files(i).FileName.Replace("/", "\")
                 fileName = fileName.Substring(fileName.LastIndexOf("\") + 1, fileName.Length - (fileName.LastIndexOf("\") + 1))
                 extension = fileName.Substring(fileName.LastIndexOf(".") + 1, fileName.Length - (fileName.LastIndexOf(".") + 1))
 

@@ -39,6 +39,7 @@ Public Class ResponseTests
 		Assert.Equal("WP", responses(1).Descendants("CoverageName").Single.Value)
 		Assert.Empty(responses(1).Descendants("FlatExtra").Single.Elements)
 		Assert.Equal("ADB", responses(2).Descendants("CoverageName").Single.Value)
+		Assert.Equal("", responses(2).Descendants("PermTableRating").Single.@Percent)
 		Assert.Null(responses(3).Element("OLife"))
 		Assert.Null(responses(4).Element("OLife"))
 	End Sub
@@ -54,5 +55,21 @@ Public Class ResponseTests
 		Dim entry = File.ReadAllText(Assert.Single(Directory.GetFiles(EventLogFolder, "*.log", SearchOption.AllDirectories).Except(logged)))
 		Assert.Contains("Source: FAC Error", entry)
 		Assert.Contains("XmlException", entry)
+	End Sub
+
+	<Fact>
+	Public Sub ClosesTheConnectionWhenARequestFailsAfterOpeningIt()
+		Dim sessions = Function() CInt(Process.Start(New ProcessStartInfo("mysql", "-N -e ""SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'generictx'""") With {.RedirectStandardOutput = True}).StandardOutput.ReadToEnd)
+		Dim before = sessions()
+
+		' no SourceInfo: the request fails after the connection is open
+		For i = 1 To 3
+			Dim answer = PostRequest("<TXLife><UserAuthRequest><VendorApp><VendorName>V</VendorName><AppName>A</AppName><AppVer>1</AppVer></VendorApp></UserAuthRequest>" &
+				"<TXLifeRequest><TransRefGUID>ref</TransRefGUID></TXLifeRequest></TXLife>")
+			Assert.Equal("TxResponseCriticalError", answer.Root.Name.LocalName)
+		Next
+
+		' a closed connection goes back to the pool and is used again
+		Assert.InRange(sessions() - before, 0, 1)
 	End Sub
 End Class
