@@ -32,13 +32,13 @@ Public Class WebForm1
         Dim fileNamePrefix As String
         Dim sourcePath As String
         Dim uploadGuid As Guid
-        Dim successFlag As Integer
+        Dim letterCode As Integer
 
         Try
             sourcePath = System.Configuration.ConfigurationSettings.AppSettings("UploadPath")
             uploadGuid = Guid.NewGuid
             fileNamePrefix = uploadGuid.ToString.Replace("-", "").Trim
-            successFlag = 64
+            letterCode = 64
 
             For i = 0 To Request.Files.Count - 1
 
@@ -51,8 +51,8 @@ Public Class WebForm1
                 If extension.ToUpper.Trim = "XML" Then
                     fullFileName = (fileNamePrefix & "." & extension).ToUpper
                 Else
-                    successFlag = successFlag + 1
-                    fullFileName = (fileNamePrefix & Chr(successFlag) & "." & extension).ToUpper
+                    letterCode = letterCode + 1
+                    fullFileName = (fileNamePrefix & Chr(letterCode) & "." & extension).ToUpper
                 End If
 
                 Request.Files(i).SaveAs(sourcePath & "\" & fullFileName)
