@@ -477,11 +477,11 @@ Public Class response
 
 			dtmNow = Now()
 			strResult = ""
-			strResult = strResult & "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " ?>" & ControlChars.NewLine
+			strResult = strResult & "<?xml version=" & ControlChars.Quote & "1.0" & ControlChars.Quote & " ?>" & ControlChars.NewLine
 			strResult = strResult & "<TxResponseCriticalError>" & ControlChars.NewLine
 			strResult = strResult & ControlChars.Tab & "<TransExeDate>" & dtmNow.Year.ToString & "-" & dtmNow.Month.ToString.PadLeft(2, "0") & "-" & dtmNow.Day.ToString.PadLeft(2, "0") & "</TransExeDate>" & ControlChars.NewLine
 			strResult = strResult & ControlChars.Tab & "<TransExeTime>" & dtmNow.Hour.ToString.PadLeft(2, "0") & ":" & dtmNow.Minute.ToString.PadLeft(2, "0") & ":" & dtmNow.Second.ToString.PadLeft(2, "0") & "</TransExeTime>" & ControlChars.NewLine
-			strResult = strResult & ControlChars.Tab & "<TransExeType tc=" & Chr(34) & "0" & Chr(34) & ">Please contact Example Reinsurance at 555-010-0199 for a response on this case.</TransExeType>" & ControlChars.NewLine
+			strResult = strResult & ControlChars.Tab & "<TransExeType tc=" & ControlChars.Quote & "0" & ControlChars.Quote & ">Please contact Example Reinsurance at 555-010-0199 for a response on this case.</TransExeType>" & ControlChars.NewLine
 			strResult = strResult & "</TxResponseCriticalError>" & ControlChars.NewLine
 
 			Response.Write(strResult)
